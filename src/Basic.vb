@@ -32,6 +32,7 @@ Module mError
     End Sub
 End Module
 
+#If False Then ' mGrab_CDUniverse wird nirgends aufgerufen und bleibt außerhalb des Builds.
 Module mGrab_CDUniverse
     Dim strNFO_File As String
     Private wr As New cls_CDUniverse
@@ -331,6 +332,7 @@ Module mGrab_CDUniverse
     End Function
 
 End Module
+#End If
 
 Module mGrab_ChapterDB
     Private wr As New cls_ChapterDB

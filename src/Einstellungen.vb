@@ -11,6 +11,7 @@ Class Einstellungen
     Public File_NFO As String
 
     Public Folder_Season As String
+    Public Folder_Season_Special As String
 
     Public Rename_Movie As String
     ''' <summary>

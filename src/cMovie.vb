@@ -23,6 +23,7 @@ Class cMovie
     Public tmdbVotes As String
     Public FSK As String
     Public Collection As String
+    Public ExtraInfo As String
 
     Public Cast As New List(Of cCast)
     Public Crew As New List(Of cCrew)

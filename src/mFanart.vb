@@ -14,6 +14,15 @@ Module mFanart
     End Sub
 
 
+    Public Sub GetFanart_Series_Season(id As String, strFolder As String, strLang As String, strSeason As String)
+        If mMain.Einst.Image_TVShow_Season_Poster = False Then Exit Sub
+        Dim ds As DataSet = mMain.xml2ds(mMain.JSon2XML(mMain.WebRequest(wr.GetFanart_Series.Replace("$ID$", id))))
+        If IsNothing(ds) Then Return
+
+        If strLang.ToLower <> "en" Then strLang += "|en"
+        mMain.DownloadImage(GetFanartURL(ds, "seasonposter", strLang, strSeason), Path.Combine(strFolder, "poster.jpg"))
+    End Sub
+
     Private Sub GetFanart(ds As DataSet, strFolder As String, strLang As String)
         ' Without parsed data nothing is downloaded and no file is written.
         If IsNothing(ds) Then Return
@@ -38,7 +47,10 @@ Module mFanart
     End Sub
 
 
-    Private Function GetFanartURL(ds As DataSet, strSearch As String, strLang As String) As String
+    ''' <summary>
+    ''' With strSeason only rows of that season number are taken.
+    ''' </summary>
+    Private Function GetFanartURL(ds As DataSet, strSearch As String, strLang As String, Optional strSeason As String = "") As String
         Dim strURL As String = ""
         strSearch = "|" & strSearch & "|"
         ' Tables are checked in DataSet order; the first matching table with a row in a listed
@@ -49,7 +61,7 @@ Module mFanart
                 ' row matches any.
                 For Each strL As String In strLang.Split("|"c)
                     For Each dataRow As DataRow In table.Rows
-                        If mMain.drGetValue(dataRow, "lang").ToLower = strL.ToLower Then
+                        If mMain.drGetValue(dataRow, "lang").ToLower = strL.ToLower AndAlso (strSeason = "" OrElse mMain.drGetValue(dataRow, "season") = CInt(strSeason).ToString) Then
                             strURL = CStr(dataRow.Item("url"))
                             Return strURL
                         End If

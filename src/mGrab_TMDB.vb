@@ -157,7 +157,7 @@ Module mGrab_TMDB
             Return Movie
         End If
 
-        Dim Json As String = mMain.WebRequest2(wr.FindMovie.Replace("$query$", Movie.url_FindString).Replace("$LANG$", strLang))
+        Dim Json As String = mMain.WebRequest(wr.FindMovie.Replace("$query$", Movie.url_FindString).Replace("$LANG$", strLang))
 
         ds = mMain.xml2ds(mMain.JSon2XML(Json))
 
@@ -178,7 +178,7 @@ Module mGrab_TMDB
                     ' With only one result, the movie details are fetched even though the title
                     ' score was below 75.
                     If dt.Rows.Count = 1 Then
-                        Dim strJSon2 As String = mMain.WebRequest2(wr.MovieInfo.Replace("$id$", mMain.drGetValue(myRow, "id")).Replace("$LANG$", strLang))
+                        Dim strJSon2 As String = mMain.WebRequest(wr.MovieInfo.Replace("$id$", mMain.drGetValue(myRow, "id")).Replace("$LANG$", strLang))
                         Dim ds2 As DataSet = mMain.xml2ds(mMain.JSon2XML(strJSon2))
 
                         For Each dtTmp As DataTable In ds.Tables
@@ -217,7 +217,7 @@ Module mGrab_TMDB
         Dim ds As DataSet
 
         If IsNothing(dsTmp) Then
-            strJSon = mMain.WebRequest2(wr.MovieInfo.Replace("$id$", ID).Replace("$LANG$", strLang))
+            strJSon = mMain.WebRequest(wr.MovieInfo.Replace("$id$", ID).Replace("$LANG$", strLang))
             ds = mMain.xml2ds(mMain.JSon2XML(strJSon))
         Else
             ds = dsTmp
@@ -342,7 +342,7 @@ Module mGrab_TMDB
             ' The extra services are queried only when an NFO file will actually be written.
             If Not IO.File.Exists(strNFO_File) Or mMain.sCLI.OverWriteNFO Then
                 If mMain.sCLI.IMDB Then
-                    ds = mMain.xml2ds(mMain.JSon2XML(mMain.WebRequest2("http://www.omdbapi.com/?i=" & Movie.idIMDB)))
+                    ds = mMain.xml2ds(mMain.JSon2XML(mMain.WebRequest("http://www.omdbapi.com/?i=" & Movie.idIMDB)))
                     Movie.imdbRating = mMain.dsGetValue(ds, "objects", "imdbRating", 0)
                     ' "1,234,567" becomes "1234567".
                     Movie.imdbVotes = mMain.dsGetValue(ds, "objects", "imdbVotes", 0).Replace(",", "")
@@ -356,7 +356,7 @@ Module mGrab_TMDB
                 ' A missing or non-numeric TMDB certification is replaced by the second service's
                 ' value.
                 If Movie.FSK = "" Or Not IsNumeric(Movie.FSK) Then
-                    ds = mMain.xml2ds(mMain.JSon2XML(mMain.WebRequest2("http://www.myapifilms.com/imdb?lang=" & strLang & "-" & strLang & "&idIMDB=" & Movie.idIMDB)))
+                    ds = mMain.xml2ds(mMain.JSon2XML(mMain.WebRequest("http://www.myapifilms.com/imdb?lang=" & strLang & "-" & strLang & "&idIMDB=" & Movie.idIMDB)))
                     Movie.FSK = mMain.dsGetValue(ds, "objects", "rated", 0)
                 End If
             End If

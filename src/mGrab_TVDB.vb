@@ -158,7 +158,7 @@ Module mGrab_TVDB
                 If useIMDB = True Then
                     ' A missing value in the OMDb reply lands in the Catch. The empty strings then
                     ' make Erzeuge_NFO fall back to the TVDB rating.
-                    Dim dsIMDB As System.Data.DataSet = mMain.xml2ds(mMain.JSon2XML(mMain.WebRequest2("http://www.omdbapi.com/?i=" & SerieEpisode.idIMDB)))
+                    Dim dsIMDB As System.Data.DataSet = mMain.xml2ds(mMain.JSon2XML(mMain.WebRequest("http://www.omdbapi.com/?i=" & SerieEpisode.idIMDB)))
                     Dim e As Exception
                     Try
                         SerieEpisode.imdbRating = mMain.dsGetValue(dsIMDB, "objects", "imdbRating", 0)
@@ -287,7 +287,7 @@ Module mGrab_TVDB
                                         SE_Item.Actor = listCast
 
                                         If useIMDB = True Then
-                                            Dim dsIMDB As System.Data.DataSet = mMain.xml2ds(mMain.JSon2XML(mMain.WebRequest2("http://www.omdbapi.com/?i=" & SE_Item.idIMDB)))
+                                            Dim dsIMDB As System.Data.DataSet = mMain.xml2ds(mMain.JSon2XML(mMain.WebRequest("http://www.omdbapi.com/?i=" & SE_Item.idIMDB)))
                                             Dim e As Exception
                                             Try
                                                 SE_Item.imdbRating = mMain.dsGetValue(dsIMDB, "objects", "imdbRating", 0)
@@ -407,7 +407,7 @@ next2:
     ''' </summary>
     Private Function TVDB_GetID(ByVal strFilm As String, ByVal strLang As String) As String
         ' If() turns a Nothing name into an empty query, and the language code is appended last.
-        Dim result As String = mMain.WebRequest2(mGrab_TVDB.wr.GetSeries.Replace("$query$", Uri.EscapeDataString(If(strFilm, ""))) & strLang)
+        Dim result As String = mMain.WebRequest(mGrab_TVDB.wr.GetSeries.Replace("$query$", Uri.EscapeDataString(If(strFilm, ""))) & strLang)
         Dim ds As System.Data.DataSet = mMain.xml2ds(result)
         If mMain.dsCheck(ds, "Series", "", True) = True Then
             Dim dr As System.Data.DataRow

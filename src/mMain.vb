@@ -45,6 +45,7 @@ Module mMain
         Dim RenameFiles As String
         Dim Language As String
         Dim IMDB As String
+        Dim Extension As String
     End Structure
 
     ''' <summary>
@@ -70,6 +71,8 @@ Module mMain
 
         Dim blnNoExit As Boolean = True
 
+        AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf mError.Fehlerbehandlung
+
         GetCLI("--Type:", sCLI.Type)
         GetCLI("--Folder:", sCLI.Folder)
         GetCLI("--Language:", sCLI.Language)
@@ -78,6 +81,7 @@ Module mMain
         GetCLI("--OverWriteNFO:", sCLI.OverWriteNFO)
         GetCLI("--RenameFiles:", sCLI.RenameFiles)
         GetCLI("--IMDB:", sCLI.IMDB)
+        GetCLI("--Extension:", sCLI.Extension)
 
         ' Empty defaults become "False" so that the later Boolean comparisons and CBool calls do
         ' not throw on a switch that was not given.
@@ -99,6 +103,10 @@ Module mMain
 
         If sCLI.IMDB = "" Then
             sCLI.IMDB = "False"
+        End If
+
+        If sCLI.Extension = "" Then
+            sCLI.Extension = ".mkv"
         End If
 
 
@@ -176,6 +184,7 @@ Module mMain
             Status("                    angegebenen Schema umbenannt.")
             Status("--IMDB:             Bezieht die Bewertung und die Anzahl der Bewertungen von")
             Status("                    der Webseite IMDB.")
+            Status("--Extension:[.mkv]  Dateiendung der Filmdateien, welche gesucht werden sollen.")
             Status("")
         End If
 
@@ -190,7 +199,7 @@ Module mMain
 
         Dim blnReturn As Boolean
 
-        For Each str In cli
+        For Each str As String In cli
             If str.ToLower.StartsWith(strFind.ToLower) Then
                 strValue = str.Substring(strFind.Length).Trim
                 blnReturn = True
@@ -223,7 +232,7 @@ Module mMain
         strDate = Format(dtDate, "dd.MM.yyyy")
         ' Immer nur alle zwei Sekunden
         strTime = CDate("00:00:00").AddSeconds(My.Application.Info.Version.Revision * 2).ToString("HH:mm")
-        intDays = DateDiff(DateInterval.Day, CDate("01.01." & Year(CDate(strDate))), CDate(strDate))
+        intDays = DateDiff(DateInterval.Day, New Date(dtDate.Year, 1, 1), dtDate)
         strVersion = intDays.ToString
         If withDate Then
             Return My.Application.Info.Version.Major & "." & My.Application.Info.Version.Minor & "." & strVersion & " (" & strDate & ")"
@@ -457,6 +466,15 @@ Module mMain
         Dim regex As Regex = New Regex(String.Format("[{0}]", Regex.Escape(New String(Path.GetInvalidFileNameChars()) & New String(Path.GetInvalidPathChars()))))
 
         Return regex.Replace(strFile_Folder, "").Trim
+
+    End Function
+
+    ''' <summary>
+    ''' Versteckte Ordner und Systemordner werden nicht als Serie behandelt.
+    ''' </summary>
+    Public Function IgnoreFolder(strFolder As String) As Boolean
+
+        Return (New DirectoryInfo(strFolder).Attributes And (FileAttributes.Hidden Or FileAttributes.System)) <> 0
 
     End Function
 
@@ -732,6 +750,7 @@ Module mMain
         Einst.File_MovieSet_Poster = SetFromINI(strINIFile, "nfo4MP", "File_MovieSet_Poster", "movieset-poster.jpg")
         Einst.File_NFO = SetFromINI(strINIFile, "nfo4MP", "File_NFO", "{movie}.nfo")
         Einst.Folder_Season = SetFromINI(strINIFile, "nfo4MP", "Folder_Season", "Staffel")
+        Einst.Folder_Season_Special = SetFromINI(strINIFile, "nfo4MP", "Folder_Season_Special", "Specials")
         ' The backslash makes the movie name a folder plus a file name.
         Einst.Rename_Movie = SetFromINI(strINIFile, "nfo4MP", "Rename_Movie", "{title} ({year})\{title}")
         Einst.Rename_TVShow = SetFromINI(strINIFile, "nfo4MP", "Rename_TVShow", "S{Season}E{Episode} - {Title}")
@@ -750,6 +769,7 @@ Module mMain
         Einst.Image_TVShowPoster = CBool(SetFromINI(strINIFile, "nfo4MP", "Image_TVShow_Poster", "True"))
         Einst.Image_TVShowBanner = CBool(SetFromINI(strINIFile, "nfo4MP", "Image_TVShow_Banner", "True"))
         Einst.Image_TVShowEpisode = CBool(SetFromINI(strINIFile, "nfo4MP", "Image_TVShow_Episode", "True"))
+        Einst.Image_TVShow_Season_Poster = CBool(SetFromINI(strINIFile, "nfo4MP", "Image_TVShow_Season_Poster", "True"))
 
     End Sub
 

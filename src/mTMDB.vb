@@ -143,7 +143,7 @@ Module mTMDB
     tmp = WebRequest(wr.FindMovie.Replace("$query$", Movie.url_FindString).Replace("$LANG$", strLang))
 
     ds = xml2ds(JSon2XML(tmp))
-    If dsCheck(ds, "results") Then
+    If dsCheck(ds, "results", "") Then
       Dim dt As DataTable = ds.Tables.Item("results")
 
       For Each dr As DataRow In dt.Rows
