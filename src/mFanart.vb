@@ -78,7 +78,7 @@ Module mFanart
     Public Function FanartExist(strDir As String) As Boolean
         Dim bolExist As Boolean = False
 
-        If mMain.Einst.Image_ClearArt = True And mMain.Einst.Image_ClearLogo = True And mMain.Einst.Image_MovieDisc = True Then
+        If mMain.Einst.Image_ClearArt = False And mMain.Einst.Image_ClearLogo = False And mMain.Einst.Image_MovieDisc = False Then
             bolExist = True
         End If
 

@@ -101,7 +101,7 @@ Module mGrab_TMDB
 
                     ' Inside this block sCLI.Images is already true, so the Fanart.tv lookup runs
                     ' for every matched movie.
-                    If mMain.sCLI.Images Or mMain.sCLI.RefreshImages Or Not mFanart.FanartExist(IO.Path.GetDirectoryName(strFile)) Then
+                    If CBool(mMain.sCLI.Images) Or CBool(mMain.sCLI.RefreshImages) Or Not mFanart.FanartExist(IO.Path.GetDirectoryName(strFile)) Then
                         pMovie.cTop = Console.CursorTop
                         pMovie = mMain.SetStatus("Searching on Fanart.tv...", pMovie.cTop, 2, False, True)
                         nfo4MP.mFanart.GetFanart_Movie(Movie.idIMDB, IO.Path.GetDirectoryName(strFile), strLang)
@@ -112,6 +112,7 @@ Module mGrab_TMDB
                 If Not IO.File.Exists(strNFO_File) Or mMain.sCLI.OverWriteNFO Then
                     pMovie.cTop = Console.CursorTop
                     pMovie = mMain.SetStatus("Collect Infos from File", pMovie.cTop, 2, False, True)
+                    Movie.MediaInfo = mMediaInfo.GetMediaInfo(strFile)
                     pMovie = mMain.SetStatus("Writing nfo-File", pMovie.cTop, 2, False, True)
                     mMain.Schreibe_NFO(strNFO_File, Create_NFO(Movie))
                 End If
@@ -153,7 +154,7 @@ Module mGrab_TMDB
         ' A name containing "tt" plus seven digits skips the title search entirely.
         m = Regex.Match(strMovieFileName, "tt\d{7}", RegexOptions.IgnoreCase)
         If m.Success Then
-            Movie = tmdb_GetMovieInfos(strMovieFileName, strLang)
+            Movie = tmdb_GetMovieInfos(m.Value, strLang)
             Return Movie
         End If
 
@@ -390,6 +391,8 @@ Module mGrab_TMDB
         strNFO &= mMain.SetXML(2, "mpaa", Movie.FSK, False)
         ' The country prefix is fixed as "Germany:" whatever the language.
         strNFO &= mMain.SetXML(2, "certification", "Germany:" & Movie.FSK, False)
+        strNFO &= mMain.SetXML(2, "language", Movie.MediaInfo.Sprache, False)
+        strNFO &= mMain.SetXML(2, "runtime", Movie.MediaInfo.Laufzeit.ToString, False)
 
         If mMain.sCLI.IMDB Then
             strNFO &= mMain.SetXML(2, "rating", Movie.imdbRating, False)

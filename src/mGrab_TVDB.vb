@@ -28,15 +28,15 @@ Module mGrab_TVDB
             If mMain.IgnoreFolder(strdir1) = True Then Continue For
             ' The trailing space means a season folder is the setting followed by a space and a
             ' number. The match runs on the whole lowercased path.
-            If strdir1.ToLower.Contains("\" & mMain.Einst.Folder_Season.ToLower & " ") Then Continue For
-            If strdir1.ToLower.Contains("\" & mMain.Einst.Folder_Season_Special.ToLower) Then Continue For
+            If strdir1.ToLower.Contains(Path.DirectorySeparatorChar & mMain.Einst.Folder_Season.ToLower & " ") Then Continue For
+            If strdir1.ToLower.Contains(Path.DirectorySeparatorChar & mMain.Einst.Folder_Season_Special.ToLower) Then Continue For
             strShows.Add(strdir1)
         Next
 
         ' This fallback covers being pointed straight at a show folder whose subfolders are all
         ' seasons.
         If strShows.Count = 0 Then
-            If strFolder.ToLower.Contains("\" & mMain.Einst.Folder_Season.ToLower & " ") = False Then strShows.Add(strFolder)
+            If strFolder.ToLower.Contains(Path.DirectorySeparatorChar & mMain.Einst.Folder_Season.ToLower & " ") = False Then strShows.Add(strFolder)
         End If
         Dim iSum As Int32 = strShows.Count
         Dim strShow As String
@@ -53,7 +53,7 @@ Module mGrab_TVDB
             iStep += 1
 
             ' The last path segment is the name sent to the online search.
-            TV_Serie.Name = strShow.Substring(strShow.LastIndexOf("\") + 1)
+            TV_Serie.Name = Path.GetFileName(strShow)
             TV_Serie.Folder = strShow
             TV_Serie.Language = strLang
             pShow = mMain.SetStatus("Grabbing Infos: " & TV_Serie.Name, pShow.cTop, 1, False, True)

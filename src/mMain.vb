@@ -151,10 +151,10 @@ Module mMain
                 ' so the help text is shown.
                 Select Case sCLI.Type.ToLower
                     Case "tmdb"
-                        mTMDB.GetMovies(sCLI.Folder, sCLI.Language)
+                        mGrab_TMDB.GetMovies(sCLI.Folder, sCLI.Language)
                         blnNoExit = False
                     Case "tvdb"
-                        mTVDB.GetSeries(sCLI.Folder, sCLI.Language, CBool(sCLI.IMDB))
+                        mGrab_TVDB.GetSeries(sCLI.Folder, sCLI.Language, CBool(sCLI.IMDB))
                         blnNoExit = False
                 End Select
 
@@ -300,7 +300,7 @@ Module mMain
     End Sub
 
     ''' <summary>
-    ''' Every comma-separated entry becomes its own element indented by two spaces. Nothing gives
+    ''' Every "|"-separated entry becomes its own element indented by two spaces. Nothing gives
     ''' "".
     ''' </summary>
     Public Function Split4XML(strTree As String, objValues As Object) As String
@@ -309,7 +309,7 @@ Module mMain
 
         If IsNothing(objValues) = False Then
 
-            Dim arrActors = objValues.ToString.Split(","c)
+            Dim arrActors = objValues.ToString.Split("|"c)
             For Each Actor In arrActors
                 strReturn = strReturn & SetXML(2, strTree, Actor.Trim)
             Next

@@ -10,6 +10,8 @@ Module mRename
         Dim strOrdner As String = Path.GetDirectoryName(strFile)
         ' The metadata file has the video's base name with the extension .nfo.
         Dim strNFO As String = Path.Combine(strOrdner, Path.GetFileNameWithoutExtension(strFile) + ".nfo")
+        ' A file whose movie was not found has no .nfo and keeps its name.
+        If Not File.Exists(strNFO) Then Exit Sub
         dsNFO = xml2ds(My.Computer.FileSystem.ReadAllText(strNFO))
         Dim strNewname As String = ""
         Dim bRenamed As Boolean = False
@@ -59,8 +61,8 @@ Module mRename
         ' With a backslash, the folder part becomes a folder beside the current one, and the rest
         ' is the file name.
         If strNewname.IndexOf("\") > -1 Then
-            strDirTargetname = Path.Combine(strOrdner.Substring(0, strOrdner.LastIndexOf("\")), CheckFileFolder(Path.GetDirectoryName(strNewname)))
-            strNewname = CheckFileFolder(strNewname.Substring(strNewname.LastIndexOf(Path.DirectorySeparatorChar) + 1))
+            strDirTargetname = Path.Combine(Path.GetDirectoryName(strOrdner), CheckFileFolder(strNewname.Substring(0, strNewname.LastIndexOf("\"))))
+            strNewname = CheckFileFolder(strNewname.Substring(strNewname.LastIndexOf("\") + 1))
         End If
         ' Every file sharing the video's base name is renamed along with it.
         Dim dateien() As String = Directory.GetFiles(strOrdner, Path.GetFileNameWithoutExtension(strFile) + ".*")
