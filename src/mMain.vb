@@ -449,8 +449,7 @@ Module mMain
         p.cTop = Console.CursorTop
 
         If bolNewLine Then
-            Console.CursorTop = Console.CursorTop + 1
-            Console.CursorLeft = 0
+            Console.WriteLine()
             p.cLeft = Console.CursorLeft
             p.cTop = Console.CursorTop
         End If

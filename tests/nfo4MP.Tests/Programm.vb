@@ -10,10 +10,11 @@ Public Class Programm
 
     Public Shared ReadOnly Projekt As String = SucheProjekt()
 
-    Public Sub New()
+    Public Sub New(Optional Web As Webdienste = Nothing)
+        If Web IsNot Nothing Then Umgebung("http_proxy") = Web.Proxy
         Dim strBuild As String = Path.Combine(Projekt, "src", "bin", New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory).Parent.Name, "net48")
         Directory.CreateDirectory(Ordner)
-        For Each strDatei As String In Directory.GetFiles(strBuild)
+        For Each strDatei As String In Directory.GetFiles(strBuild).Where(Function(d) {".exe", ".dll", ".config"}.Contains(Path.GetExtension(d)))
             File.Copy(strDatei, Path.Combine(Ordner, Path.GetFileName(strDatei)))
         Next
     End Sub
@@ -28,11 +29,28 @@ Public Class Programm
     ''' Führt das Programm mit den Schaltern aus und gibt zurück, was es ausgibt.
     ''' </summary>
     Public Function Starte(ParamArray Schalter As String()) As String
-        Dim psi As New ProcessStartInfo("mono", """" & Path.Combine(Ordner, "nfo4MP.exe") & """ " & String.Join(" ", Schalter.Select(Function(s) """" & s & """")))
+        Return Rufe("mono", Befehl(Schalter))
+    End Function
+
+    ''' <summary>
+    ''' Führt das Programm in einem Terminal mit 80×24 Zeichen aus (script aus util-linux), so wie
+    ''' ein Benutzer es sieht.
+    ''' </summary>
+    Public Function StarteImTerminal(ParamArray Schalter As String()) As String
+        Return Rufe("script", "-qec ""stty rows 24 cols 80; mono " & Befehl(Schalter).Replace("""", "'") & """ /dev/null")
+    End Function
+
+    Private Function Befehl(Schalter As String()) As String
+        Return """" & Path.Combine(Ordner, "nfo4MP.exe") & """ " & String.Join(" ", Schalter.Select(Function(s) """" & s & """"))
+    End Function
+
+    Private Function Rufe(strProgramm As String, strArgumente As String) As String
+        Dim psi As New ProcessStartInfo(strProgramm, strArgumente)
         psi.UseShellExecute = False
         psi.RedirectStandardOutput = True
         psi.RedirectStandardError = True
         psi.RedirectStandardInput = True
+        psi.EnvironmentVariables("TERM") = "xterm"
         For Each kv In Umgebung
             psi.EnvironmentVariables(kv.Key) = kv.Value
         Next
@@ -53,6 +71,38 @@ Public Class Programm
         If Not File.Exists(INI) Then Starte()
         Dim lines = File.ReadAllLines(INI).Select(Function(l) If(l.StartsWith(strKey & "="), strKey & "=" & strWert, l))
         File.WriteAllLines(INI, lines)
+    End Sub
+
+    ''' <summary>
+    ''' Legt eine leere Datei unter dem Ordner Medien an und gibt ihren Pfad zurück.
+    ''' </summary>
+    Public Function Datei(strPfad As String) As String
+        Dim strDatei As String = Path.Combine(Medien, strPfad)
+        Directory.CreateDirectory(Path.GetDirectoryName(strDatei))
+        File.WriteAllText(strDatei, "")
+        Return strDatei
+    End Function
+
+    Public ReadOnly Property Medien As String
+        Get
+            Return Path.Combine(Ordner, "Medien")
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Schreibt eine echte Matroska-Datei: zwei Minuten Stille mit deutscher Tonspur, aus einer WAV-
+    ''' Datei mit mkvmerge.
+    ''' </summary>
+    Public Shared Sub Video(strDatei As String)
+        Dim strWAV As String = strDatei & ".wav"
+        Using w As New BinaryWriter(File.Create(strWAV))
+            Dim intDaten As Integer = 120000
+            w.Write(Text.Encoding.ASCII.GetBytes("RIFF")) : w.Write(36 + intDaten) : w.Write(Text.Encoding.ASCII.GetBytes("WAVEfmt "))
+            w.Write(16) : w.Write(1S) : w.Write(1S) : w.Write(1000) : w.Write(1000) : w.Write(1S) : w.Write(8S)
+            w.Write(Text.Encoding.ASCII.GetBytes("data")) : w.Write(intDaten) : w.Write(Enumerable.Repeat(CByte(128), intDaten).ToArray)
+        End Using
+        Process.Start(New ProcessStartInfo("mkvmerge", "-q -o """ & strDatei & """ --language 0:ger """ & strWAV & """") With {.UseShellExecute = False}).WaitForExit()
+        File.Delete(strWAV)
     End Sub
 
     Private Shared Function SucheProjekt() As String

@@ -22,7 +22,7 @@ Public Class Webdienste
         Server = Process.Start(New ProcessStartInfo("mono", """" & strExe & """ " & intPort) With {.UseShellExecute = False, .RedirectStandardOutput = True})
         Dim Bereit As String = Server.StandardOutput.ReadLine()
         If Bereit Is Nothing Then Throw New Exception("Der Stand-in der Webdienste startet nicht.")
-        Server.BeginOutputReadLine()
+        Server.StandardOutput.ReadToEndAsync()
         Proxy = "http://127.0.0.1:" & intPort
     End Sub
 
