@@ -37,7 +37,9 @@ Module mWebdienste
             Dim s As String = CStr(v)
             If s IsNot Nothing AndAlso (s.EndsWith(".jpg") Or s.EndsWith(".png")) Then Bilder.Add(s)
         Next
-        Zertifikat = ErzeugeZertifikat(Path.Combine(strOrdner, "Zertifikate"))
+        ' One CA for all copies of the stand-in on this machine: cert-sync --user replaces the whole
+        ' trusted list, so a second CA would push the first one out.
+        Zertifikat = ErzeugeZertifikat(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "nfo4MP-Webdienste"))
 
         Dim listener As New TcpListener(IPAddress.Loopback, intPort)
         listener.Start()
@@ -56,7 +58,7 @@ Module mWebdienste
         If Not File.Exists(strP12) Then
             Directory.CreateDirectory(strOrdner)
             File.WriteAllText(Path.Combine(strOrdner, "server.ext"), "subjectAltName=DNS:api.themoviedb.org" & vbLf & "extendedKeyUsage=serverAuth" & vbLf)
-            Rufe(strOrdner, "openssl", "req -x509 -newkey rsa:2048 -nodes -keyout CA.key -out CA.crt -days 3650 -subj ""/CN=nfo4MP Webdienste CA"" -addext basicConstraints=critical,CA:TRUE -addext keyUsage=critical,keyCertSign,cRLSign")
+            Rufe(strOrdner, "openssl", "req -x509 -newkey rsa:2048 -nodes -keyout CA.key -out CA.crt -days 3650 -subj ""/CN=nfo4MP Webdienste CA " & Now.Ticks & """ -addext basicConstraints=critical,CA:TRUE -addext keyUsage=critical,keyCertSign,cRLSign")
             Rufe(strOrdner, "openssl", "req -newkey rsa:2048 -nodes -keyout server.key -out server.csr -subj /CN=api.themoviedb.org")
             Rufe(strOrdner, "openssl", "x509 -req -in server.csr -CA CA.crt -CAkey CA.key -CAcreateserial -out server.crt -days 825 -extfile server.ext")
             Rufe(strOrdner, "openssl", "pkcs12 -export -in server.crt -inkey server.key -out server.p12 -passout pass:nfo4MP -certpbe PBE-SHA1-3DES -keypbe PBE-SHA1-3DES -macalg sha1")
