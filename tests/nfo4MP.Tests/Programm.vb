@@ -10,9 +10,14 @@ Public Class Programm
 
     Public Shared ReadOnly Projekt As String = SucheProjekt()
 
+    ''' <summary>
+    ''' Debug oder Release, wie der Build der Tests selbst.
+    ''' </summary>
+    Public Shared ReadOnly Konfiguration As String = New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory).Parent.Name
+
     Public Sub New(Optional Web As Webdienste = Nothing)
         If Web IsNot Nothing Then Umgebung("http_proxy") = Web.Proxy
-        Dim strBuild As String = Path.Combine(Projekt, "src", "bin", New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory).Parent.Name, "net48")
+        Dim strBuild As String = Path.Combine(Projekt, "src", "bin", Konfiguration, "net48")
         Directory.CreateDirectory(Ordner)
         For Each strDatei As String In Directory.GetFiles(strBuild).Where(Function(d) {".exe", ".dll", ".config"}.Contains(Path.GetExtension(d)))
             File.Copy(strDatei, Path.Combine(Ordner, Path.GetFileName(strDatei)))

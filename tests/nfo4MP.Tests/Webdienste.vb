@@ -18,7 +18,7 @@ Public Class Webdienste
         l.Start()
         Dim intPort As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
         l.Stop()
-        Dim strExe As String = Path.Combine(Programm.Projekt, "stubs", "web", "bin", New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory).Parent.Name, "net48", "Webdienste.exe")
+        Dim strExe As String = Path.Combine(Programm.Projekt, "stubs", "web", "bin", Programm.Konfiguration, "net48", "Webdienste.exe")
         Server = Process.Start(New ProcessStartInfo("mono", """" & strExe & """ " & intPort) With {.UseShellExecute = False, .RedirectStandardOutput = True})
         Dim Bereit As String = Server.StandardOutput.ReadLine()
         If Bereit Is Nothing Then Throw New Exception("Der Stand-in der Webdienste startet nicht.")
