@@ -187,7 +187,7 @@ Module mGrab_CDUniverse
         Movie.Produktion_Studio = GetPart(GetPart(BrowserText, "Studio</td><td>", "</td>"), ">", "<")
 
         Movie.Beschreibung = GetPart(BrowserText, String.Concat("<span itemprop=""description"">"), "</span>")
-        If Movie.Beschreibung <> "" Then
+        If Movie.Beschreibung.Length >= strTitel.Length Then
             ' Drops as many leading characters as strTitel has before trimming.
             Movie.Beschreibung = Movie.Beschreibung.Substring(strTitel.Length).Trim()
         End If
@@ -300,7 +300,7 @@ Module mGrab_CDUniverse
             ' exactly six characters from the end; "Title (2005)" gives Jahr 2005 and Titel
             ' "Title".
             If strFilm.LastIndexOf("(") + 6 = strFilm.Length Then
-                Movie.Jahr = CInt(strFilm.Substring(strFilm.LastIndexOf("(") + 1, 4))
+                If IsNumeric(strFilm.Substring(strFilm.LastIndexOf("(") + 1, 4)) Then Movie.Jahr = CInt(strFilm.Substring(strFilm.LastIndexOf("(") + 1, 4))
                 If Movie.Jahr > 0 Then
                     Movie.Titel = strFilm.Substring(0, strFilm.LastIndexOf("(")).Trim
                 Else
@@ -326,6 +326,7 @@ Module mGrab_CDUniverse
             intPos = strText.IndexOf(" " & strStart)
             If intPos = -1 Then Exit Do
             Dim intEnd As Integer = strText.IndexOf(strEnde, intPos)
+            If intEnd = -1 Then Exit Do
             strText = (strText.Substring(0, intPos) & strText.Substring(intEnd + 1)).Trim
         Loop
         Return strText
@@ -363,6 +364,7 @@ Module mGrab_ChapterDB
         While objResponseStreamReader.Peek >= 0
             strResponse = objResponseStreamReader.ReadToEnd
         End While
+        objResponse.Close()
 
         'Return the resulting XML as a string to the procedure that asked for it.
         Return strResponse

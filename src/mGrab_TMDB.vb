@@ -13,8 +13,8 @@ Module mGrab_TMDB
     Dim wr As New cls_TMDB
 
     ''' <summary>
-    ''' Set once when the module loads. The throttle in LeseFilminfos measures elapsed time from
-    ''' here.
+    ''' Set when the module loads and again every 30 lookups. The throttle in LeseFilminfos
+    ''' measures elapsed time from here.
     ''' </summary>
     Dim datStart As DateTime = Now
 
@@ -62,13 +62,13 @@ Module mGrab_TMDB
 
         Movie = New cMovie
 
-        ' When the counter reaches 30 within the first 10 seconds after datStart, the thread waits
-        ' out the rest. If 4 seconds have passed, it sleeps 6000 ms.
+        ' When the counter reaches 30 within 10 seconds after datStart, the thread waits out the
+        ' rest. If 4 seconds have passed, it sleeps 6000 ms.
         If intMovies = 30 And Time_Check < 10 Then
             Threading.Thread.Sleep((10 - Time_Check) * 1000)
         End If
-        ' The counter resets only once more than 10 seconds have passed since datStart.
-        If intMovies = 30 And Time_Check > 10 Then intMovies = 0
+        ' Every 30 lookups the counter and the 10-second window start again.
+        If intMovies = 30 Then intMovies = 0 : datStart = Now
 
         If tmdb_Abfrage_durchführen(strFile) Then
             pMovie = mMain.SetStatus("Get Infos: " & strFilm, pMovie.cTop, 1, False, True)
@@ -180,15 +180,17 @@ Module mGrab_TMDB
                     ' score was below 75.
                     If dt.Rows.Count = 1 Then
                         Dim strJSon2 As String = mMain.WebRequest(wr.MovieInfo.Replace("$id$", mMain.drGetValue(myRow, "id")).Replace("$LANG$", strLang))
-                        Dim ds2 As DataSet = mMain.xml2ds(mMain.JSon2XML(strJSon2))
+                        Dim ds2 As DataSet = If(mMain.xml2ds(mMain.JSon2XML(strJSon2)), New DataSet)
 
-                        For Each dtTmp As DataTable In ds.Tables
+                        ' The details count only when their title or original title matches the
+                        ' name.
+                        For Each dtTmp As DataTable In ds2.Tables
                             Select Case dtTmp.TableName.ToLower
                                 Case "objects"
-                                    If mMain.Vergleichen(mMain.dtGetValue(dt, "title", 0),
-                                                         strTitel) > 75 Or
-                                        mMain.Vergleichen(mMain.dtGetValue(dt, "title", 0),
-                                                         strTitel) > 75 Then
+                                    If mMain.Vergleichen(mMain.dtGetValue(dtTmp, "title", 0),
+                                                         Movie.Titel) > 75 Or
+                                        mMain.Vergleichen(mMain.dtGetValue(dtTmp, "original_title", 0),
+                                                         Movie.Titel) > 75 Then
 
                                         Movie = tmdb_GetMovieInfos(strID, strLang, ds2)
                                         Exit For
@@ -256,15 +258,16 @@ Module mGrab_TMDB
 
                         Movie.idIMDB = mMain.dtGetValue(dtTmp, "imdb_id", 0)
                         Movie.Original_Titel = mMain.dtGetValue(dtTmp, "original_title", 0)
-                        Movie.Beschreibung = mMain.dtGetValue(dtTmp, "overview", 0).Replace("null", "0")
+                        Movie.Beschreibung = Regex.Replace(mMain.dtGetValue(dtTmp, "overview", 0), "^null$", "0")
                         Movie.Veröffentlicht = mMain.dtGetValue(dtTmp, "release_date", 0)
-                        Movie.Tagline = mMain.dtGetValue(dtTmp, "tagline", 0).Replace("null", "0")
+                        Movie.Tagline = Regex.Replace(mMain.dtGetValue(dtTmp, "tagline", 0), "^null$", "0")
                         Movie.Laufzeit = mMain.dtGetValue(dtTmp, "runtime", 0).Replace("null", "0")
                         Movie.Titel = mMain.dtGetValue(dtTmp, "title", 0)
                         Movie.Sorttitle = Movie.Titel
                         Movie.idTMDB = mMain.dtGetValue(dtTmp, "id", 0)
-                        ' The year comes from the release date, so "1999-03-31" gives 1999.
-                        Movie.Jahr = CDate(Movie.Veröffentlicht).Year
+                        ' The year comes from the release date, so "1999-03-31" gives 1999; without a
+                        ' date it stays 0.
+                        If IsDate(Movie.Veröffentlicht) Then Movie.Jahr = CDate(Movie.Veröffentlicht).Year
                         Movie.tmdbRating = mMain.dtGetValue(dtTmp, "vote_average", 0)
                         Movie.tmdbVotes = mMain.dtGetValue(dtTmp, "vote_count", 0)
 
@@ -334,7 +337,7 @@ Module mGrab_TMDB
                 End Select
             Next
 
-            If Movie.Collection <> "" Then
+            If Movie.Collection <> "" AndAlso IsDate(Movie.Veröffentlicht) Then
                 ' Movies in a collection sort by release. "Alien Collection", 1979, May gives
                 ' "Alien Collection1979-05".
                 Movie.Sorttitle = (Movie.Collection & Movie.Jahr) & "-" & CDate(Movie.Veröffentlicht).Month.ToString("00")
@@ -444,7 +447,7 @@ Module mGrab_TMDB
             ' A year is read only when the last "(" is exactly 6 characters from the end, as in
             ' "(1979)".
             If strFilm.LastIndexOf("(") + 6 = strFilm.Length Then
-                SplitMovieName.Jahr = CInt(strFilm.Substring(strFilm.LastIndexOf("(") + 1, 4))
+                If IsNumeric(strFilm.Substring(strFilm.LastIndexOf("(") + 1, 4)) Then SplitMovieName.Jahr = CInt(strFilm.Substring(strFilm.LastIndexOf("(") + 1, 4))
 
                 If SplitMovieName.Jahr > 0 Then
                     SplitMovieName.Titel = strFilm.Substring(0, strFilm.LastIndexOf("(")).Trim

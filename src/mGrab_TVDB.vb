@@ -62,11 +62,14 @@ Module mGrab_TVDB
                 TV_Serie.ID = TVDB_GetID(TV_Serie.Name, TV_Serie.Language)
             Else
                 ' An id from an existing tvshow.nfo is preferred over a name search. Val turns a
-                ' non-numeric or empty id into 0, which falls back to the search.
+                ' non-numeric or empty id into 0, which falls back to the search, as a missing id
+                ' does.
                 ds = mMain.xml2ds(My.Computer.FileSystem.ReadAllText(Path.Combine(strShow, "tvshow.nfo")))
                 If mMain.dsCheck(ds, "tvshow", "id", True) = True Then
                     TV_Serie.ID = Val(ds.Tables("tvshow").Rows(0).Item("id"))
                     If TV_Serie.ID = 0 Then TV_Serie.ID = TVDB_GetID(TV_Serie.Name, TV_Serie.Language)
+                Else
+                    TV_Serie.ID = TVDB_GetID(TV_Serie.Name, TV_Serie.Language)
                 End If
             End If
             ' An ID of 0 means no match was found, and the show is skipped.
@@ -277,7 +280,7 @@ Module mGrab_TVDB
                                         End If
                                         SE_Item.PlayCount = "0"
                                         SE_Item.Watched = "False"
-                                        If File.Exists(strFSNfo) = True AndAlso mMain.sCLI.OverWriteNFO = False Then
+                                        If File.Exists(strFSNfo) = True Then
                                             Dim dsNFO As System.Data.DataSet = mMain.xml2ds(My.Computer.FileSystem.ReadAllText(strFSNfo))
                                             SE_Item.PlayCount = mMain.dsGetValue(dsNFO, "episodedetails", "PlayCount", 0)
                                             SE_Item.Watched = mMain.dsGetValue(dsNFO, "episodedetails", "Watched", 0)

@@ -147,9 +147,9 @@ Module mMain
         If sCLI.Folder <> "" Then
             If Directory.Exists(sCLI.Folder) Then
 
-                ' Type is matched without regard to case. An unknown type leaves blnNoExit True,
-                ' so the help text is shown.
-                Select Case sCLI.Type.ToLower
+                ' Type is matched without regard to case. An unknown or missing type leaves
+                ' blnNoExit True, so the help text is shown.
+                Select Case LCase(sCLI.Type)
                     Case "tmdb"
                         mGrab_TMDB.GetMovies(sCLI.Folder, sCLI.Language)
                         blnNoExit = False
@@ -519,9 +519,8 @@ Module mMain
 
                     If ARcompWords(LoopVariable2) <> "" Then ' Prüfe, ob der Vergleichswert leer ist.  
 
-                        ' With Like, the comparison word acts as a pattern, so *, ?, # and [ in a
-                        ' title work as wildcards. Both words are upper-cased first.
-                        If CStr(ARsourceWords(LoopVariable1)) Like CStr(ARcompWords(LoopVariable2)) Then ' Prüfe ob Wort übereinstimmt               
+                        ' Both words are upper-cased first, so the comparison ignores case.
+                        If CStr(ARsourceWords(LoopVariable1)) = CStr(ARcompWords(LoopVariable2)) Then ' Prüfe ob Wort übereinstimmt               
 
                             ZaehlIdentisch = ZaehlIdentisch + 1 ' ZaehlIdentisch um 1 erhöhen
 
@@ -635,7 +634,7 @@ Module mMain
         If dsCheck(ds, strTable, strColumn, True) Then
             ' A row index outside the table gives "" rather than an exception.
             If intRow >= 0 AndAlso intRow <= ds.Tables(strTable).Rows.Count - 1 Then
-                Return ds.Tables(strTable).Rows(intRow)(strColumn)
+                Return ds.Tables(strTable).Rows(intRow)(strColumn).ToString
             End If
         End If
 
@@ -648,7 +647,7 @@ Module mMain
         Dim strReturn As String = ""
 
         If dr.Table.Columns.Contains(strColumn) Then
-            Return dr(strColumn)
+            Return dr(strColumn).ToString
         End If
 
         Return strReturn
@@ -662,7 +661,7 @@ Module mMain
         ' Unlike dsGetValue, the row index is not checked, so the caller must pass an existing
         ' row. A missing column gives "".
         If dt.Columns.Contains(strColumn) Then
-            Return dt.Rows(intRow)(strColumn)
+            Return dt.Rows(intRow)(strColumn).ToString
         End If
 
         Return strReturn
@@ -675,6 +674,10 @@ Module mMain
     '*****************************
 
     Friend Declare Function GetPrivateProfileString Lib "kernel32.dll" (lpAppName As String, lpKeyName As String, lpDefault As String, lpReturnedString As StringBuilder, nSize As Integer, lpFileName As String) As Integer
+    ''' <summary>
+    ''' A byte buffer keeps the null characters that separate the names of a list.
+    ''' </summary>
+    Friend Declare Function GetPrivateProfileString Lib "kernel32.dll" (lpAppName As String, lpKeyName As String, lpDefault As String, lpReturnedString As Byte(), nSize As Integer, lpFileName As String) As Integer
     Friend Declare Function WritePrivateProfileString Lib "kernel32.dll" (lpApplicationName As String, lpKeyName As String, lpString As String, lpFileName As String) As Integer
 
     <ComVisibleAttribute(True)>
@@ -707,12 +710,12 @@ Module mMain
         End If
 
         Dim res As Integer
-        Dim resString As StringBuilder = New StringBuilder(65535)
+        Dim resBytes(65535) As Byte
         ' A Nothing section asks for all section names, which come back separated by null
         ' characters.
-        res = GetPrivateProfileString(Nothing, "", "", resString, resString.Capacity, INIFile)
+        res = GetPrivateProfileString(Nothing, "", "", resBytes, resBytes.Length, INIFile)
 
-        Return resString.ToString.Split(Chr(0))
+        Return Encoding.Default.GetString(resBytes, 0, res).TrimEnd(Chr(0)).Split(Chr(0))
 
     End Function
 
@@ -720,10 +723,10 @@ Module mMain
     Public Function iniGetValues(INIFile As String, strSection As String) As String()
 
         Dim res As Integer
-        Dim resString As New StringBuilder(65535)
-        res = GetPrivateProfileString(strSection, Nothing, "", resString, resString.Capacity, INIFile)
+        Dim resBytes(65535) As Byte
+        res = GetPrivateProfileString(strSection, Nothing, "", resBytes, resBytes.Length, INIFile)
 
-        Return resString.ToString.Split(Chr(0))
+        Return Encoding.Default.GetString(resBytes, 0, res).TrimEnd(Chr(0)).Split(Chr(0))
 
     End Function
 

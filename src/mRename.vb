@@ -22,16 +22,16 @@ Module mRename
                 strNewname = strSchema
                 For i As Integer = 0 To dsNFO.Tables("movie").Columns.Count - 1
                     Dim strSpalte As String = dsNFO.Tables("movie").Columns(i).ColumnName
-                    Dim strValue As String = dsNFO.Tables("movie").Rows(0)(strSpalte)
+                    Dim strValue As String = dsNFO.Tables("movie").Rows(0)(strSpalte).ToString
                     ' Each {column} placeholder is replaced, ignoring case, by the first row's
                     ' value.
-                    strNewname = Regex.Replace(strNewname, "{" & strSpalte & "}", strValue, RegexOptions.IgnoreCase)
+                    strNewname = Regex.Replace(strNewname, "{" & strSpalte & "}", strValue.Replace("$", "$$"), RegexOptions.IgnoreCase)
                 Next
             Case dsCheck(dsNFO, "episodedetails", "", False)
                 strNewname = strSchema
                 For i As Integer = 0 To dsNFO.Tables("episodedetails").Columns.Count - 1
                     Dim strSpalte As String = dsNFO.Tables("episodedetails").Columns(i).ColumnName
-                    Dim strValue As String = dsNFO.Tables("episodedetails").Rows(0)(strSpalte)
+                    Dim strValue As String = dsNFO.Tables("episodedetails").Rows(0)(strSpalte).ToString
                     If strSpalte.ToLower = "season" Then
                         ' Season is padded to two digits, so 3 becomes 03.
                         strValue = Format(CInt(strValue), "00")
@@ -52,9 +52,9 @@ Module mRename
                         If strValue.Length > 2 Then strEPI_Length = New String("0"c, strValue.Length)
                         If strSpalte.ToLower = "episode" Then strValue = Format(CInt(strValue), strEPI_Length)
                     End If
-                    strNewname = Regex.Replace(strNewname, "{" & strSpalte & "}", strValue, RegexOptions.IgnoreCase)
+                    strNewname = Regex.Replace(strNewname, "{" & strSpalte & "}", strValue.Replace("$", "$$"), RegexOptions.IgnoreCase)
                 Next
-                strNewname = Regex.Replace(strNewname, "{Folder_Season}", Einst.Folder_Season, RegexOptions.IgnoreCase)
+                strNewname = Regex.Replace(strNewname, "{Folder_Season}", Einst.Folder_Season.Replace("$", "$$"), RegexOptions.IgnoreCase)
         End Select
         If strNewname = "" Then Exit Sub
         Dim strDirTargetname As String = ""
@@ -67,17 +67,19 @@ Module mRename
         ' Every file sharing the video's base name is renamed along with it.
         Dim dateien() As String = Directory.GetFiles(strOrdner, Path.GetFileNameWithoutExtension(strFile) + ".*")
         For Each sFile As String In dateien
+            ' Everything after the base name is kept, so "Film.de.srt" keeps ".de.srt".
+            Dim strEndung As String = Path.GetFileName(sFile).Substring(Path.GetFileNameWithoutExtension(strFile).Length)
             ' Existing targets are skipped so nothing is overwritten, and failed moves are
             ' ignored.
-            If Not File.Exists(Path.Combine(strOrdner, strNewname + Path.GetExtension(sFile))) Then
+            If Not File.Exists(Path.Combine(strOrdner, CheckFileFolder(strNewname + strEndung))) Then
                 If Not bRenamed Then
                     Status("Benenne um...", 6)
                     bRenamed = True
                 End If
                 Status("Alt: " & Path.GetFileName(sFile), 8)
-                Status("Neu: " & Path.GetFileName(strNewname) & Path.GetExtension(sFile), 8)
+                Status("Neu: " & Path.GetFileName(strNewname) & strEndung, 8)
                 Try
-                    File.Move(sFile, Path.Combine(strOrdner, CheckFileFolder(strNewname + Path.GetExtension(sFile))))
+                    File.Move(sFile, Path.Combine(strOrdner, CheckFileFolder(strNewname + strEndung)))
                 Catch ex As Exception
 
                 End Try

@@ -43,12 +43,14 @@ Module mTMDB
 
 
     ' After 30 counted lookups, if fewer than 10 seconds have passed since datStart, this waits
-    ' out the rest. For example, 30 lookups after 4 seconds sleep 6000 ms.
+    ' out the rest. For example, 30 lookups after 4 seconds sleep 6000 ms. Then the counter and
+    ' the window start again.
     If intMovies = 30 And intDiff < 10 Then
       Thread.Sleep((10 - intDiff) * 1000)
     End If
-    If intMovies = 30 And intDiff > 10 Then
+    If intMovies = 30 Then
       intMovies = 0
+      datStart = Now
     End If
 
     ' strNFO_File must be set before this call, because tmdb_Abfrage_durchführen checks it.
@@ -160,12 +162,13 @@ Module mTMDB
           Movie.idTMDB = ""
 
           If dt.Rows.Count = 1 Then
-            Dim dsTmp As DataSet = xml2ds(JSon2XML(WebRequest(wr.MovieInfo.Replace("$id$", drGetValue(dr, "id")).Replace("$LANG$", strLang))))
-            For Each dt2 As DataTable In ds.Tables
+            Dim dsTmp As DataSet = If(xml2ds(JSon2XML(WebRequest(wr.MovieInfo.Replace("$id$", drGetValue(dr, "id")).Replace("$LANG$", strLang)))), New DataSet)
+            ' The details count only when their title or original title matches the name.
+            For Each dt2 As DataTable In dsTmp.Tables
 
               Select Case dt2.TableName.ToLower
                 Case "objects"
-                  If Vergleichen(dtGetValue(dt, "title", 0), MovieTitel) > 75 Or Vergleichen(dtGetValue(dt, "title", 0), MovieTitel) > 75 Then
+                  If Vergleichen(dtGetValue(dt2, "title", 0), Movie.Titel) > 75 Or Vergleichen(dtGetValue(dt2, "original_title", 0), Movie.Titel) > 75 Then
                     Movie = tmdb_GetMovieInfos(ID, strLang, dsTmp)
                     Exit For
                   End If
@@ -228,15 +231,15 @@ Module mTMDB
           If Movie.Images.Web_Poster.Length < 40 Then Movie.Images.Web_Poster = ""
           Movie.idIMDB = dtGetValue(dt, "imdb_id", 0)
           Movie.Original_Titel = dtGetValue(dt, "original_title", 0)
-          Movie.Beschreibung = dtGetValue(dt, "overview", 0).Replace("null", "0")
+          Movie.Beschreibung = Text.RegularExpressions.Regex.Replace(dtGetValue(dt, "overview", 0), "^null$", "0")
           Movie.Veröffentlicht = dtGetValue(dt, "release_date", 0)
-          Movie.Tagline = dtGetValue(dt, "tagline", 0).Replace("null", "0")
+          Movie.Tagline = Text.RegularExpressions.Regex.Replace(dtGetValue(dt, "tagline", 0), "^null$", "0")
           Movie.Laufzeit = dtGetValue(dt, "runtime", 0).Replace("null", "0")
           Movie.Titel = dtGetValue(dt, "title", 0)
           Movie.Sorttitle = Movie.Titel
           Movie.idTMDB = dtGetValue(dt, "id", 0)
-          ' CDate requires release_date to be a parseable date, and raises otherwise.
-          Movie.Jahr = CDate(Movie.Veröffentlicht).Year
+          ' Only a parseable release_date gives a year; otherwise it stays 0.
+          If IsDate(Movie.Veröffentlicht) Then Movie.Jahr = CDate(Movie.Veröffentlicht).Year
           Movie.tmdbRating = dtGetValue(dt, "vote_average", 0)
           Movie.tmdbVotes = dtGetValue(dt, "vote_count", 0)
 
@@ -305,7 +308,7 @@ Module mTMDB
 
     ' Groups a collection's movies by release. Collection "X" released March 2001 gives
     ' "X2001-03".
-    If Movie.Collection <> "" Then Movie.Sorttitle = Movie.Collection & Movie.Jahr & "-" & CDate(Movie.Veröffentlicht).Month.ToString("00")
+    If Movie.Collection <> "" AndAlso IsDate(Movie.Veröffentlicht) Then Movie.Sorttitle = Movie.Collection & Movie.Jahr & "-" & CDate(Movie.Veröffentlicht).Month.ToString("00")
 
 
     ' The extra web lookups run only when an info file is going to be written.
@@ -461,6 +464,7 @@ Module mTMDB
       z = strTMP.IndexOf(" " & strStart)
       If z = -1 Then Exit While
       Dim y As Integer = strTMP.IndexOf(strEnde, z)
+      If y = -1 Then Exit While
       ' "A [x] B" becomes "A" & " B" = "A B".
       strTMP = strTMP.Substring(0, z) & strTMP.Substring(y + 1)
       strTMP = strTMP.Trim

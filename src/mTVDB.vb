@@ -49,7 +49,8 @@ Module mTVDB
                 TV_Serie.ID = CInt(TVDB_GetID(TV_Serie.Name, TV_Serie.Language))
             Else
                 Dim ds As DataSet = xml2ds(My.Computer.FileSystem.ReadAllText(IO.Path.Combine(strTV_Folder, "tvshow.nfo")))
-                If dsCheck(ds, "tvshow", "id", True) Then TV_Serie.ID = CInt(ds.Tables("tvshow").Rows(0).Item("id"))
+                ' Without an id in tvshow.nfo the show is searched by its name.
+                If dsCheck(ds, "tvshow", "id", True) Then TV_Serie.ID = CInt(ds.Tables("tvshow").Rows(0).Item("id")) Else TV_Serie.ID = CInt(TVDB_GetID(TV_Serie.Name, TV_Serie.Language))
             End If
             If TV_Serie.ID > 0 Then GetSeries(TV_Serie.ID, TV_Serie.Language, useIMDB)
         Next
@@ -215,7 +216,7 @@ Module mTVDB
                                     If IsDate(drGetValue(drEpisode, "FirstAired")) Then Episode.Jahr = CDate(drGetValue(drEpisode, "FirstAired")).Year
                                     Episode.PlayCount = "0"
                                     Episode.Watched = "False"
-                                    If IO.File.Exists(strNFOname) AndAlso sCLI.OverWriteNFO = False Then
+                                    If IO.File.Exists(strNFOname) Then
                                         Dim ds As DataSet = xml2ds(My.Computer.FileSystem.ReadAllText(strNFOname))
                                         Episode.PlayCount = dsGetValue(ds, "episodedetails", "PlayCount", 0)
                                         Episode.Watched = dsGetValue(ds, "episodedetails", "Watched", 0)
@@ -324,7 +325,7 @@ Module mTVDB
 
     Private Function TVDB_GetID(strFilm As String, strLang As String) As String
         ' The folder name replaces $query$ and the language is appended.
-        Dim urlRES As String = WebRequest(wr.GetSeries.Replace("$query$", strFilm) & strLang)
+        Dim urlRES As String = WebRequest(wr.GetSeries.Replace("$query$", Uri.EscapeDataString(strFilm)) & strLang)
         Dim ds As DataSet = xml2ds(urlRES)
         If dsCheck(ds, "Series", "", True) Then
             Dim serie As DataRow

@@ -13,6 +13,7 @@ Public Class StartTests
 
         Dim strUnbekannt As String = p.Starte("--Type:IMDB", "--Folder:" & p.Ordner)
         Assert.Contains("Folgende Parameter sind nötig:", strUnbekannt)
+        Assert.Contains("Folgende Parameter sind nötig:", p.Starte("--Folder:" & p.Ordner))
     End Sub
 
     <Fact>

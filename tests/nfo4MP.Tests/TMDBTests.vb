@@ -33,12 +33,30 @@ Public Class TMDBTests
     End Sub
 
     <Fact>
+    Public Sub KeinJahrImNamenKeinDatumUndKeinFotoBrechenDenLaufNichtAb()
+        p.Datei("Heimfahrt (Teil).mkv")
+        p.Datei("Hafen 2/Der gläserne Hafen 2.mkv")
+        p.Starte("--Type:TMDB", "--Folder:" & p.Medien, "--Language:de")
+
+        Assert.Contains("<tmdbid>1003</tmdbid>", File.ReadAllText(Path.Combine(p.Medien, "Heimfahrt (Teil).nfo")))
+        Dim strNFO As String = File.ReadAllText(Path.Combine(p.Medien, "Hafen 2", "Der gläserne Hafen 2.nfo"))
+        Assert.Contains("<sorttitle>Der gl&#228;serne Hafen 2</sorttitle>", strNFO)
+        Assert.Contains("<set>Glass Harbour Collection</set>", strNFO)
+        Assert.Contains("<name>Nils Berg</name>", strNFO)
+    End Sub
+
+    <Fact>
     Public Sub OhneTrefferKeineNFOUndDieSucheWirdAufEnglischWiederholt()
         p.Datei("Ahnungslos.mkv")
         p.Datei("Night Train.mkv")
+        p.Datei("Glass (2011).mkv")
+        p.Datei("The Glass Harbour (2011).mkv")
         p.Starte("--Type:TMDB", "--Folder:" & p.Medien, "--Language:de")
 
         Assert.False(File.Exists(Path.Combine(p.Medien, "Ahnungslos.nfo")))
+        ' Ein einziger Treffer gilt nur, wenn sein Titel oder Originaltitel passt.
+        Assert.False(File.Exists(Path.Combine(p.Medien, "Glass (2011).nfo")))
+        Assert.Contains("<title>Der gl&#228;serne Hafen</title>", File.ReadAllText(Path.Combine(p.Medien, "The Glass Harbour (2011).nfo")))
         ' Auf Deutsch passt keiner der beiden Treffer (Nachtzug, Heimfahrt); auf Englisch gibt es
         ' keine Freigabe für das Land "en", also kommt sie von myapifilms.
         Dim strNFO As String = File.ReadAllText(Path.Combine(p.Medien, "Night Train.nfo"))
@@ -100,8 +118,10 @@ Public Class TMDBTests
     Public Sub RenameFilesBenenntDateiUndOrdnerUm()
         p.Datei("a/Ahnungslos.mkv")
         p.Datei("x/Nachtzug (2009).mkv")
+        p.Datei("x/Nachtzug (2009).de.srt")
         p.Starte("--Type:TMDB", "--Folder:" & p.Medien, "--Language:de", "--RenameFiles:true")
         Assert.True(File.Exists(Path.Combine(p.Medien, "Nachtzug (2009)", "Nachtzug.mkv")))
+        Assert.True(File.Exists(Path.Combine(p.Medien, "Nachtzug (2009)", "Nachtzug.de.srt")))
         Assert.True(File.Exists(Path.Combine(p.Medien, "Nachtzug (2009)", "Nachtzug.nfo")))
         Assert.False(Directory.Exists(Path.Combine(p.Medien, "x")))
         Assert.True(File.Exists(Path.Combine(p.Medien, "a", "Ahnungslos.mkv")))

@@ -64,11 +64,14 @@ Public Class TVDBTests
     End Sub
 
     <Fact>
-    Public Sub DieIDEinerVorhandenenTvshowNFOWirdOhneSucheGenommen()
+    Public Sub DieIDEinerVorhandenenTvshowNFOWirdOhneSucheGenommenOhneIDWirdGesucht()
         File.WriteAllText(p.Datei("Unbekannte Serie/tvshow.nfo"), "<tvshow><id>80002</id></tvshow>")
         p.Datei("Unbekannte Serie/Staffel 1/S01E02.mkv")
+        File.WriteAllText(p.Datei("Brass Lanterns/tvshow.nfo"), "<tvshow><title>Brass Lanterns</title></tvshow>")
+        p.Datei("Brass Lanterns/Staffel 1/S01E01.mkv")
         p.Starte("--Type:TVDB", "--Folder:" & p.Medien)
         Assert.Contains("<showtitle>The Quiet Orchard</showtitle>", NFO("Unbekannte Serie/Staffel 1/S01E02.nfo"))
+        Assert.Contains("<title>First Light</title>", NFO("Brass Lanterns/Staffel 1/S01E01.nfo"))
     End Sub
 
     <Fact>
@@ -95,21 +98,30 @@ Public Class TVDBTests
     End Sub
 
     <Fact>
-    Public Sub EineVorhandeneFolgenNFOBleibtOhneOverWriteNFO()
+    Public Sub EineVorhandeneFolgenNFOBleibtOhneOverWriteNFOUndBehaeltBeimUeberschreibenIhrenStatus()
         Dim strNFO As String = p.Datei("Brass Lanterns/Staffel 1/S01E01.nfo")
-        File.WriteAllText(strNFO, "<episodedetails><title>alt</title></episodedetails>")
+        File.WriteAllText(strNFO, "<episodedetails><title>alt</title><playcount>3</playcount><watched>true</watched></episodedetails>")
         p.Datei("Brass Lanterns/Staffel 1/S01E01.mkv")
         p.Starte("--Type:TVDB", "--Folder:" & p.Medien)
         Assert.Contains("<title>alt</title>", File.ReadAllText(strNFO))
+
+        p.Starte("--Type:TVDB", "--Folder:" & p.Medien, "--OverWriteNFO:true")
+        For Each strZeile In {"<title>First Light</title>", "<playcount>3</playcount>", "<watched>true</watched>"}
+            Assert.Contains(strZeile, File.ReadAllText(strNFO))
+        Next
     End Sub
 
     <Fact>
     Public Sub RenameFilesBenenntFolgenMitNFOUndVorschaubildUm()
         LegeSerienAn()
+        ' Die erste Folge dieser Doppelfolge hat keine Inhaltsangabe, die zweite schon.
+        p.Datei("Orchard Tales/Staffel 2/S02E01E02.mkv")
         p.Starte("--Type:TVDB", "--Folder:" & p.Medien, "--Images:true", "--RenameFiles:true")
-        For Each strDatei In {"Staffel 1/S01E01 - First Light.mkv", "Staffel 1/S01E01 - First Light.nfo", "Staffel 1/S01E01 - First Light.jpg",
-                              "Staffel 1/S01E02E03 - Oil and Wick.mkv", "Staffel 2/S02E01E02 - Gas.mkv", "Staffel 1/Trailer.mkv"}
-            Assert.True(File.Exists(Path.Combine(p.Medien, "Brass Lanterns", strDatei)), strDatei)
+        For Each strDatei In {"Brass Lanterns/Staffel 1/S01E01 - First Light.mkv", "Brass Lanterns/Staffel 1/S01E01 - First Light.nfo",
+                              "Brass Lanterns/Staffel 1/S01E01 - First Light.jpg", "Brass Lanterns/Staffel 1/S01E02E03 - Oil and Wick.mkv",
+                              "Brass Lanterns/Staffel 2/S02E01E02 - Gas.mkv", "Brass Lanterns/Staffel 1/Trailer.mkv",
+                              "Orchard Tales/Staffel 2/S02E01E02 - Harvest.mkv"}
+            Assert.True(File.Exists(Path.Combine(p.Medien, strDatei)), strDatei)
         Next
     End Sub
 
