@@ -208,7 +208,7 @@ Module mGrab_TVDB
             Dim iCount As Integer = 1
             For Each ep As String In eps
                 SetStatus("TV-Show percentage: ", 4, 1, 30, 30 / eps.Count * iCount, False, False)
-                iCount += +1
+                iCount += 1
 
                 Dim strFSNfo As String = Path.Combine(Path.GetDirectoryName(ep), Path.GetFileNameWithoutExtension(ep) & ".nfo")
                 Dim FileSplit As String = Path.GetFileNameWithoutExtension(ep)
@@ -222,9 +222,9 @@ Module mGrab_TVDB
                 ' Files without a tag are left alone. A tagged file is processed when its nfo is
                 ' missing, or when overwrite or rename is on.
                 If (File.Exists(strFSNfo) = False Or mMain.sCLI.OverWriteNFO = True Or mMain.sCLI.RenameFiles = True) AndAlso rFind.Success = True Then
-                    Dim strList As String = rFind.Groups.Item(0).Value.ToString
+                    Dim strList As String = rFind.Groups.Item(0).Value
                     ' The season stays a string with its leading zero, so "S01E02" gives "01".
-                    Dim iSeason As String = Text.RegularExpressions.Regex.Match(strList, "S\d[0-9]+", RegexOptions.IgnoreCase).Groups.Item(0).Value.ToString.Substring(1)
+                    Dim iSeason As String = Text.RegularExpressions.Regex.Match(strList, "S\d[0-9]+", RegexOptions.IgnoreCase).Groups.Item(0).Value.Substring(1)
                     Dim sPart As String = strList.Substring(strList.ToUpper.IndexOf("S" & iSeason))
                     ' The E matches are walked from the S tag to the end of the name, so
                     ' "S01E02E03" yields episodes 02 and 03.
@@ -247,7 +247,7 @@ Module mGrab_TVDB
                         ' A multi-episode file gets one nfo with an episodedetails block per
                         ' episode, in tag order.
                         While rFind.Success = True
-                            Dim iEPS As String = rFind.Value.ToString.Substring(1)
+                            Dim iEPS As String = rFind.Value.Substring(1)
 
                             Dim dr2 As System.Data.DataRow
                             For Each dr2 In dsSeries.Tables("Episode").Rows

@@ -223,15 +223,12 @@ Module mMain
         Dim strVersion As String
         Dim strDate As String
         Dim dtDate As Date
-        Dim strTime As String
         Dim intDays As Long
 
         ' Build is a day count from the base date. intDays is the number of days since 1 January
         ' of the resulting year, so a Build of 400 gives 34, since the year 2000 has 366 days.
         dtDate = DateAdd(DateInterval.Day, My.Application.Info.Version.Build, CDate("01.01.2000"))
         strDate = Format(dtDate, "dd.MM.yyyy")
-        ' Immer nur alle zwei Sekunden
-        strTime = CDate("00:00:00").AddSeconds(My.Application.Info.Version.Revision * 2).ToString("HH:mm")
         intDays = DateDiff(DateInterval.Day, New Date(dtDate.Year, 1, 1), dtDate)
         strVersion = intDays.ToString
         If withDate Then
@@ -520,7 +517,7 @@ Module mMain
                     If ARcompWords(LoopVariable2) <> "" Then ' Prüfe, ob der Vergleichswert leer ist.  
 
                         ' Both words are upper-cased first, so the comparison ignores case.
-                        If CStr(ARsourceWords(LoopVariable1)) = CStr(ARcompWords(LoopVariable2)) Then ' Prüfe ob Wort übereinstimmt               
+                        If ARsourceWords(LoopVariable1) = ARcompWords(LoopVariable2) Then ' Prüfe ob Wort übereinstimmt               
 
                             ZaehlIdentisch = ZaehlIdentisch + 1 ' ZaehlIdentisch um 1 erhöhen
 

@@ -180,9 +180,9 @@ Module mTVDB
                 ' when overwriting.
                 If (IO.File.Exists(strNFOname) = False Or sCLI.OverWriteNFO Or sCLI.RenameFiles) AndAlso m.Success Then
                     If IO.File.Exists(strNFOname) = False Or sCLI.OverWriteNFO Then
-                        Dim x As String = m.Groups(0).Value.ToString
+                        Dim x As String = m.Groups(0).Value
                         ' For "S02E05-E06" the season is "02".
-                        Dim strSeason As String = System.Text.RegularExpressions.Regex.Match(x, "S\d[0-9]+", System.Text.RegularExpressions.RegexOptions.IgnoreCase).Groups(0).Value.ToString.Substring(1)
+                        Dim strSeason As String = System.Text.RegularExpressions.Regex.Match(x, "S\d[0-9]+", System.Text.RegularExpressions.RegexOptions.IgnoreCase).Groups(0).Value.Substring(1)
                         Dim strWork As String = x.Substring(x.ToUpper.IndexOf("S" & strSeason))
 
                         ' Every E with two or more digits is one episode, so "S02E05-E06" yields
@@ -194,7 +194,7 @@ Module mTVDB
                                             & "<!-- erstellt am " & Now.ToString & " von " & My.Application.Info.Title & " -->" & vbCrLf
                         Dim strEpisode As String
                         While m.Success
-                            strEpisode = m.Value.ToString.Substring(1)
+                            strEpisode = m.Value.Substring(1)
                             For Each drEpisode As DataRow In DsSerie.Tables("Episode").Rows
                                 ' Numbers are compared as integers, so "02" matches a SeasonNumber
                                 ' of "2".
