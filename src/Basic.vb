@@ -338,7 +338,7 @@ End Module
 Module mGrab_ChapterDB
     Private wr As New cls_ChapterDB
     Public Sub GetChapter()
-        Dim strURL As String = wr.Mock_Server.Replace("$title$", "?avatar")
+        Dim strURL As String = wr.FindChapters.Replace("$title$", "?avatar")
         HTTPrequest_Handler(strURL)
     End Sub
 

@@ -9,5 +9,5 @@ Class cls_CDUniverse
 End Class
 Class cls_ChapterDB
     Public API_Key As String = "YOUR_CHAPTERDB_API_KEY"
-    Public Mock_Server As String = "http://chapters-mock.example/chapters/search{$title$,sourceHash,duration,chapterCount,secondChapterTime}"
+    Public FindChapters As String = "http://chapters-mock.example/chapters/search{$title$,sourceHash,duration,chapterCount,secondChapterTime}"
 End Class

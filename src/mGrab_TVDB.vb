@@ -110,7 +110,7 @@ Module mGrab_TVDB
 
         If System.IO.Directory.Exists(tmpFolder) = True Then System.IO.Directory.Delete(tmpFolder, True)
 
-        Dim strTitel As String = ""
+        Dim strShowNFO As String = ""
 
         Dim SerieEpisode As New cSeason_Episode
 
@@ -132,7 +132,7 @@ Module mGrab_TVDB
         If mMain.dsCheck(dsSeries, "Series", "", False) = True Then
             pShow = mMain.SetStatus("Reading Seasons...", pShow.cTop, 3, False, True)
 
-            strTitel = Path.Combine(TV_Serie.Folder, "tvshow.nfo")
+            strShowNFO = Path.Combine(TV_Serie.Folder, "tvshow.nfo")
 
             ' Every field is overwritten per row, so if several Series rows arrive, the last one
             ' reaches tvshow.nfo.
@@ -195,7 +195,7 @@ Module mGrab_TVDB
                 pShow.cTop = Console.CursorTop
             Next
             ' Written once, after all Series rows are read.
-            mMain.Schreibe_NFO(strTitel, mGrab_TVDB.Erzeuge_NFO(SerieEpisode, True, useIMDB))
+            mMain.Schreibe_NFO(strShowNFO, mGrab_TVDB.Erzeuge_NFO(SerieEpisode, True, useIMDB))
         End If
 
         Dim SeasonOLD As String = ""
@@ -222,10 +222,10 @@ Module mGrab_TVDB
                 ' Files without a tag are left alone. A tagged file is processed when its nfo is
                 ' missing, or when overwrite or rename is on.
                 If (File.Exists(strFSNfo) = False Or mMain.sCLI.OverWriteNFO = True Or mMain.sCLI.RenameFiles = True) AndAlso rFind.Success = True Then
-                    Dim strList As String = rFind.Groups.Item(0).Value
+                    Dim strTag As String = rFind.Groups.Item(0).Value
                     ' The season stays a string with its leading zero, so "S01E02" gives "01".
-                    Dim iSeason As String = Text.RegularExpressions.Regex.Match(strList, "S\d[0-9]+", RegexOptions.IgnoreCase).Groups.Item(0).Value.Substring(1)
-                    Dim sPart As String = strList.Substring(strList.ToUpper.IndexOf("S" & iSeason))
+                    Dim strSeason As String = Text.RegularExpressions.Regex.Match(strTag, "S\d[0-9]+", RegexOptions.IgnoreCase).Groups.Item(0).Value.Substring(1)
+                    Dim sPart As String = strTag.Substring(strTag.ToUpper.IndexOf("S" & strSeason))
                     ' The E matches are walked from the S tag to the end of the name, so
                     ' "S01E02E03" yields episodes 02 and 03.
                     rFind = Text.RegularExpressions.Regex.Match(sPart, "E\d[0-9]+", RegexOptions.IgnoreCase)
@@ -234,11 +234,11 @@ Module mGrab_TVDB
 
                     ' Season fanart goes into the folder of the first file seen for each new
                     ' season.
-                    If iSeason <> SeasonOLD Then
+                    If strSeason <> SeasonOLD Then
                         Console.SetCursorPosition(1, pShow.cTop)
-                        mFanart.GetFanart_Series_Season(SerieEpisode.idTVDB, Path.GetDirectoryName(ep), strLang, iSeason)
+                        mFanart.GetFanart_Series_Season(SerieEpisode.idTVDB, Path.GetDirectoryName(ep), strLang, strSeason)
                         pShow.cTop += 1
-                        SeasonOLD = iSeason
+                        SeasonOLD = strSeason
                     End If
 
                     ' Without overwrite an existing nfo is kept, but the file may still be renamed
@@ -247,14 +247,14 @@ Module mGrab_TVDB
                         ' A multi-episode file gets one nfo with an episodedetails block per
                         ' episode, in tag order.
                         While rFind.Success = True
-                            Dim iEPS As String = rFind.Value.Substring(1)
+                            Dim strEpisode As String = rFind.Value.Substring(1)
 
                             Dim dr2 As System.Data.DataRow
                             For Each dr2 In dsSeries.Tables("Episode").Rows
                                 ' Numbers are compared as integers, so "01" equals 1.
-                                If CInt(iSeason) = CInt(mMain.drGetValue(dr2, "SeasonNumber")) Then
-                                    If CInt(iEPS) = CInt(mMain.drGetValue(dr2, "EpisodeNumber")) Then
-                                        pShow = mMain.SetStatus("Working on Season " & iSeason & " Episode " & iEPS & "...", pShow.cTop, 4, False, True)
+                                If CInt(strSeason) = CInt(mMain.drGetValue(dr2, "SeasonNumber")) Then
+                                    If CInt(strEpisode) = CInt(mMain.drGetValue(dr2, "EpisodeNumber")) Then
+                                        pShow = mMain.SetStatus("Working on Season " & strSeason & " Episode " & strEpisode & "...", pShow.cTop, 4, False, True)
                                         Dim SE_Item As New cSeason_Episode
                                         SE_Item.ShowTitel = SerieEpisode.Titel
                                         SE_Item.Titel = mMain.drGetValue(dr2, "EpisodeName")
@@ -338,51 +338,51 @@ next2:
         ' IMDB values are used only when both rating and votes are present.
         If SE.imdbRating = "" Or SE.imdbVotes = "" Then useIMDBRating = False
 
-        Dim temp As String = ""
+        Dim strNFO As String = ""
         If isSeason = True Then
-            temp = temp & "<tvshow>" & vbNewLine
+            strNFO = strNFO & "<tvshow>" & vbNewLine
         Else
-            temp = temp & "<episodedetails>" & vbNewLine
+            strNFO = strNFO & "<episodedetails>" & vbNewLine
         End If
-        temp = temp & mMain.SetXML(2, "Title", SE.Titel, False)
-        If isSeason = True Then temp = temp & mMain.SetXML(2, "SortTitle", SE.Titel, False)
-        If isSeason = False Then temp = temp & mMain.SetXML(2, "ShowTitle", SE.ShowTitel, False)
-        temp = temp & mMain.SetXML(2, "Year", SE.Jahr.ToString, False)
+        strNFO = strNFO & mMain.SetXML(2, "Title", SE.Titel, False)
+        If isSeason = True Then strNFO = strNFO & mMain.SetXML(2, "SortTitle", SE.Titel, False)
+        If isSeason = False Then strNFO = strNFO & mMain.SetXML(2, "ShowTitle", SE.ShowTitel, False)
+        strNFO = strNFO & mMain.SetXML(2, "Year", SE.Jahr.ToString, False)
         If useIMDBRating = True Then
-            temp = temp & mMain.SetXML(2, "Rating", SE.imdbRating, False)
-            temp = temp & mMain.SetXML(2, "Votes", SE.imdbVotes, False)
+            strNFO = strNFO & mMain.SetXML(2, "Rating", SE.imdbRating, False)
+            strNFO = strNFO & mMain.SetXML(2, "Votes", SE.imdbVotes, False)
         Else
-            temp = temp & mMain.SetXML(2, "Rating", SE.Rating, False)
-            temp = temp & mMain.SetXML(2, "Votes", SE.Votes, False)
+            strNFO = strNFO & mMain.SetXML(2, "Rating", SE.Rating, False)
+            strNFO = strNFO & mMain.SetXML(2, "Votes", SE.Votes, False)
         End If
-        temp = temp & mMain.SetXML(2, "Season", SE.Season.ToString, False)
-        temp = temp & mMain.SetXML(2, "Episode", SE.Episode.ToString, False)
-        temp = temp & mMain.SetXML(2, "UniqueID", SE.idTVDB_Season, False)
-        temp = temp & mMain.SetXML(2, "Plot", SE.Beschreibung, False)
-        temp = temp & mMain.SetXML(2, "MPAA", SE.FSK, False)
-        temp = temp & mMain.SetXML(2, "ID", SE.idTVDB, False)
-        temp = temp & mMain.SetXML(2, "Genre", SE.Genres, True)
-        temp = temp & mMain.SetXML(2, "Premiered", SE.Erstaustrahlung, False)
-        temp = temp & mMain.SetXML(2, "Status", SE.Status, False)
-        temp = temp & mMain.SetXML(2, "Studio", SE.Produktion_Studio, False)
-        temp = temp & mMain.SetXML(2, "PlayCount", SE.PlayCount, False)
-        temp = temp & mMain.SetXML(2, "Watched", SE.Watched, False)
+        strNFO = strNFO & mMain.SetXML(2, "Season", SE.Season.ToString, False)
+        strNFO = strNFO & mMain.SetXML(2, "Episode", SE.Episode.ToString, False)
+        strNFO = strNFO & mMain.SetXML(2, "UniqueID", SE.idTVDB_Season, False)
+        strNFO = strNFO & mMain.SetXML(2, "Plot", SE.Beschreibung, False)
+        strNFO = strNFO & mMain.SetXML(2, "MPAA", SE.FSK, False)
+        strNFO = strNFO & mMain.SetXML(2, "ID", SE.idTVDB, False)
+        strNFO = strNFO & mMain.SetXML(2, "Genre", SE.Genres, True)
+        strNFO = strNFO & mMain.SetXML(2, "Premiered", SE.Erstaustrahlung, False)
+        strNFO = strNFO & mMain.SetXML(2, "Status", SE.Status, False)
+        strNFO = strNFO & mMain.SetXML(2, "Studio", SE.Produktion_Studio, False)
+        strNFO = strNFO & mMain.SetXML(2, "PlayCount", SE.PlayCount, False)
+        strNFO = strNFO & mMain.SetXML(2, "Watched", SE.Watched, False)
 
         Dim cast As cCast
         For Each cast In SE.Actor
-            temp = temp & "  <actor>" & vbNewLine
-            temp = temp & mMain.SetXML(4, "name", cast.Name, False)
-            temp = temp & mMain.SetXML(4, "role", cast.Character, False)
-            temp = temp & mMain.SetXML(4, "thumb", cast.Profil, False)
-            temp = temp & "  </actor>" & vbNewLine
+            strNFO = strNFO & "  <actor>" & vbNewLine
+            strNFO = strNFO & mMain.SetXML(4, "name", cast.Name, False)
+            strNFO = strNFO & mMain.SetXML(4, "role", cast.Character, False)
+            strNFO = strNFO & mMain.SetXML(4, "thumb", cast.Profil, False)
+            strNFO = strNFO & "  </actor>" & vbNewLine
         Next
 
         If isSeason = True Then
-            temp = temp & "</tvshow>" & vbNewLine
+            strNFO = strNFO & "</tvshow>" & vbNewLine
         Else
-            temp = temp & "</episodedetails>" & vbNewLine
+            strNFO = strNFO & "</episodedetails>" & vbNewLine
         End If
-        Return temp
+        Return strNFO
     End Function
 
     ''' <summary>

@@ -306,9 +306,9 @@ Module mMain
 
         If IsNothing(objValues) = False Then
 
-            Dim arrActors = objValues.ToString.Split("|"c)
-            For Each Actor In arrActors
-                strReturn = strReturn & SetXML(2, strTree, Actor.Trim)
+            Dim arrValues = objValues.ToString.Split("|"c)
+            For Each strValue In arrValues
+                strReturn = strReturn & SetXML(2, strTree, strValue.Trim)
             Next
 
         End If

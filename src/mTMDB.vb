@@ -138,13 +138,13 @@ Module mTMDB
   ''' </summary>
   Public Function tmdb_FindMovie(strFilm As String, strLang As String) As cMovie
     Dim ds As DataSet
-    Dim tmp As String
+    Dim strJSon As String
 
     Dim Movie As cMovie = SplitMovieName(strFilm)
 
-    tmp = WebRequest(wr.FindMovie.Replace("$query$", Movie.url_FindString).Replace("$LANG$", strLang))
+    strJSon = WebRequest(wr.FindMovie.Replace("$query$", Movie.url_FindString).Replace("$LANG$", strLang))
 
-    ds = xml2ds(JSon2XML(tmp))
+    ds = xml2ds(JSon2XML(strJSon))
     If dsCheck(ds, "results", "") Then
       Dim dt As DataTable = ds.Tables.Item("results")
 

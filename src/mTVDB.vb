@@ -71,25 +71,25 @@ Module mTVDB
         ' extracted into a sibling ".dir" folder, cleared first so old files cannot clash with the
         ' extraction.
         Dim strZip As String = IO.Path.GetTempFileName
-        Dim strTouse As String = strZip & ".dir"
-        If IO.Directory.Exists(strTouse) Then IO.Directory.Delete(strTouse, True)
+        Dim strTmpFolder As String = strZip & ".dir"
+        If IO.Directory.Exists(strTmpFolder) Then IO.Directory.Delete(strTmpFolder, True)
 
         ' The language code and ".zip" are appended after the id is put in, so the template must
         ' end where the language belongs.
         Download(wr.GetSerie.Replace("$id$", ID.ToString) & strLang & ".zip", strZip)
-        IO.Compression.ZipFile.ExtractToDirectory(strZip, strTouse)
+        IO.Compression.ZipFile.ExtractToDirectory(strZip, strTmpFolder)
         IO.File.Delete(strZip)
 
         ' The archive must hold the language file, actors.xml and banners.xml; a missing one
         ' throws here.
-        DsSerie = xml2ds(My.Computer.FileSystem.ReadAllText(IO.Path.Combine(strTouse, strLang & ".xml")))
-        dsActor = xml2ds(My.Computer.FileSystem.ReadAllText(IO.Path.Combine(strTouse, "actors.xml")))
-        dsBanner = xml2ds(My.Computer.FileSystem.ReadAllText(IO.Path.Combine(strTouse, "banners.xml")))
-        If IO.Directory.Exists(strTouse) Then IO.Directory.Delete(strTouse, True)
+        DsSerie = xml2ds(My.Computer.FileSystem.ReadAllText(IO.Path.Combine(strTmpFolder, strLang & ".xml")))
+        dsActor = xml2ds(My.Computer.FileSystem.ReadAllText(IO.Path.Combine(strTmpFolder, "actors.xml")))
+        dsBanner = xml2ds(My.Computer.FileSystem.ReadAllText(IO.Path.Combine(strTmpFolder, "banners.xml")))
+        If IO.Directory.Exists(strTmpFolder) Then IO.Directory.Delete(strTmpFolder, True)
 
         'Serie eintragen
         strNFOname = ""
-        Dim strActor As New List(Of cCast)
+        Dim listCast As New List(Of cCast)
         Dim cCA As cCast
         If dsCheck(dsActor, "Actor", "", False) Then
             For Each drActor As DataRow In dsActor.Tables("Actor").Rows
@@ -98,7 +98,7 @@ Module mTVDB
                 cCA.Character = drGetValue(drActor, "Role")
                 ' Image paths are relative to the banners base URL.
                 cCA.Profil = "http://thetvdb.com/banners/" & drGetValue(drActor, "Image")
-                strActor.Add(cCA)
+                listCast.Add(cCA)
             Next
         End If
 
@@ -122,7 +122,7 @@ Module mTVDB
                 SE.Rating = drGetValue(drSerie, "Rating")
                 ' Thousands separators are stripped, so "1,234" becomes "1234".
                 SE.Votes = drGetValue(drSerie, "RatingCount").Replace(",", "")
-                SE.Actor = strActor
+                SE.Actor = listCast
                 If useIMDB Then
                     ' Only reading the two values is guarded; on failure both become empty, which
                     ' makes Erzeuge_NFO fall back to the database rating.
@@ -169,21 +169,21 @@ Module mTVDB
                 WalkINT += 1
                 strNFOname = IO.Path.Combine(IO.Path.GetDirectoryName(strFN), IO.Path.GetFileNameWithoutExtension(strFN) & ".nfo")
 
-                Dim tstr As String = IO.Path.GetFileNameWithoutExtension(strFN)
+                Dim strFileName As String = IO.Path.GetFileNameWithoutExtension(strFN)
                 Dim m As System.Text.RegularExpressions.Match = Nothing
                 ' Needs at least two digits after S and E, so S1E1 does not match; "S02E05-E06"
                 ' and "S02E05E06" both match as double episodes. Files without a match get neither
                 ' nfo nor rename.
-                m = System.Text.RegularExpressions.Regex.Match(tstr, "S\d[0-9]+E\d[0-9]+(E\d[0-9]+)|S\d[0-9]+E\d[0-9]+(.E\d[0-9]+)|S\d[0-9]+E\d[0-9]+", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+                m = System.Text.RegularExpressions.Regex.Match(strFileName, "S\d[0-9]+E\d[0-9]+(E\d[0-9]+)|S\d[0-9]+E\d[0-9]+(.E\d[0-9]+)|S\d[0-9]+E\d[0-9]+", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
 
                 ' Renaming alone is enough to enter, but the nfo is only written when missing or
                 ' when overwriting.
                 If (IO.File.Exists(strNFOname) = False Or sCLI.OverWriteNFO Or sCLI.RenameFiles) AndAlso m.Success Then
                     If IO.File.Exists(strNFOname) = False Or sCLI.OverWriteNFO Then
-                        Dim x As String = m.Groups(0).Value
+                        Dim strTag As String = m.Groups(0).Value
                         ' For "S02E05-E06" the season is "02".
-                        Dim strSeason As String = System.Text.RegularExpressions.Regex.Match(x, "S\d[0-9]+", System.Text.RegularExpressions.RegexOptions.IgnoreCase).Groups(0).Value.Substring(1)
-                        Dim strWork As String = x.Substring(x.ToUpper.IndexOf("S" & strSeason))
+                        Dim strSeason As String = System.Text.RegularExpressions.Regex.Match(strTag, "S\d[0-9]+", System.Text.RegularExpressions.RegexOptions.IgnoreCase).Groups(0).Value.Substring(1)
+                        Dim strWork As String = strTag.Substring(strTag.ToUpper.IndexOf("S" & strSeason))
 
                         ' Every E with two or more digits is one episode, so "S02E05-E06" yields
                         ' 05 and 06 and one block each in the same file.
@@ -223,7 +223,7 @@ Module mTVDB
                                     End If
 
                                     ' Episodes carry the show's cast list.
-                                    Episode.Actor = strActor
+                                    Episode.Actor = listCast
 
                                     If useIMDB Then
                                         Dim ds As DataSet = xml2ds(JSon2XML(WebRequest("http://www.omdbapi.com/?i=" & Episode.idIMDB)))
