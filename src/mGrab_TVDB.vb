@@ -116,14 +116,14 @@ Module mGrab_TVDB
 
         Dim listCast As New List(Of cCast)
 
-        Dim sAc As System.Data.DataRow
+        Dim drActor As System.Data.DataRow
         If mMain.dsCheck(dsCast, "Actor", "", False) = True Then
-            For Each sAc In dsCast.Tables("Actor").Rows
+            For Each drActor In dsCast.Tables("Actor").Rows
                 Dim tmpCast As New cCast
-                tmpCast.Name = mMain.drGetValue(sAc, "Name")
-                tmpCast.Character = mMain.drGetValue(sAc, "Role")
+                tmpCast.Name = mMain.drGetValue(drActor, "Name")
+                tmpCast.Character = mMain.drGetValue(drActor, "Role")
                 ' Image holds a path relative to the banners base URL.
-                tmpCast.Profil = "http://thetvdb.com/banners/" & mMain.drGetValue(sAc, "Image")
+                tmpCast.Profil = "http://thetvdb.com/banners/" & mMain.drGetValue(drActor, "Image")
                 listCast.Add(tmpCast)
             Next
         End If
@@ -211,13 +211,13 @@ Module mGrab_TVDB
                 iCount += 1
 
                 Dim strFSNfo As String = Path.Combine(Path.GetDirectoryName(ep), Path.GetFileNameWithoutExtension(ep) & ".nfo")
-                Dim FileSplit As String = Path.GetFileNameWithoutExtension(ep)
+                Dim strFileName As String = Path.GetFileNameWithoutExtension(ep)
 
                 Dim rFind As Match = Nothing
                 ' Each \d[0-9]+ needs at least two digits: S01E02 matches, S1E2 does not. The
                 ' alternatives also take a second episode directly after the first (S01E02E03) or
                 ' after one separator (S01E02-E03).
-                rFind = Text.RegularExpressions.Regex.Match(FileSplit, "S\d[0-9]+E\d[0-9]+(E\d[0-9]+)|S\d[0-9]+E\d[0-9]+(.E\d[0-9]+)|S\d[0-9]+E\d[0-9]+", RegexOptions.IgnoreCase)
+                rFind = Text.RegularExpressions.Regex.Match(strFileName, "S\d[0-9]+E\d[0-9]+(E\d[0-9]+)|S\d[0-9]+E\d[0-9]+(.E\d[0-9]+)|S\d[0-9]+E\d[0-9]+", RegexOptions.IgnoreCase)
 
                 ' Files without a tag are left alone. A tagged file is processed when its nfo is
                 ' missing, or when overwrite or rename is on.
