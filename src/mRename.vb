@@ -69,9 +69,10 @@ Module mRename
         For Each sFile As String In dateien
             ' Everything after the base name is kept, so "Film.de.srt" keeps ".de.srt".
             Dim strEndung As String = Path.GetFileName(sFile).Substring(Path.GetFileNameWithoutExtension(strFile).Length)
+            Dim strZiel As String = Path.Combine(strOrdner, CheckFileFolder(strNewname + strEndung))
             ' Existing targets are skipped so nothing is overwritten, and failed moves are
             ' ignored.
-            If Not File.Exists(Path.Combine(strOrdner, CheckFileFolder(strNewname + strEndung))) Then
+            If Not File.Exists(strZiel) Then
                 If Not bRenamed Then
                     Status("Benenne um...", 6)
                     bRenamed = True
@@ -79,7 +80,7 @@ Module mRename
                 Status("Alt: " & Path.GetFileName(sFile), 8)
                 Status("Neu: " & Path.GetFileName(strNewname) & strEndung, 8)
                 Try
-                    File.Move(sFile, Path.Combine(strOrdner, CheckFileFolder(strNewname + strEndung)))
+                    File.Move(sFile, strZiel)
                 Catch ex As Exception
 
                 End Try
