@@ -15,7 +15,7 @@ Module mFanart
 
 
     Public Sub GetFanart_Series_Season(id As String, strFolder As String, strLang As String, strSeason As String)
-        If mMain.Einst.Image_TVShow_Season_Poster = False Then Exit Sub
+        If mMain.Einst.Image_TVShow_Season_Poster = False Or mMain.sCLI.Images = False Then Exit Sub
         Dim ds As DataSet = mMain.xml2ds(mMain.JSon2XML(mMain.WebRequest(wr.GetFanart_Series.Replace("$ID$", id))))
         If IsNothing(ds) Then Return
 
